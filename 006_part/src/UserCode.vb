@@ -218,7 +218,8 @@ Public Module UserCode
     End Function
 
     Public Function AZbwQZxjSJsagjnuI(ByVal Args() As Object)
-
+        ' The sender is the clicked ribbon button, named after the form it opens.
+        OO_00oOO.Forms(Args(0).Name).Open(Integer.MaxValue, Integer.MaxValue)
     End Function
 
     ''' <summary>
@@ -421,7 +422,7 @@ Public Module UserCode
                             End If
                         End If
                     Next
-                    nod.Text = nod.Text & "年 ( " & shou & "-" & che & "=" & shou - che & " )"
+                    nod.Text = nod.Text & "月 ( " & shou & "-" & che & "=" & shou - che & " )"
             End Select
 
         Next

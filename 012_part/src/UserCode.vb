@@ -35,7 +35,7 @@ Public Module UserCode
             Else
                 ' Reached when the total matches no band.
                 Dim maxmin As Double = DataTables("客户级别管理").SQLCompute("max(最小)")
-                rr = DataTables("客户级别管理").SQLFind(maxmin & ">=最小", "", 0)
+                rr = DataTables("客户级别管理").SQLFind("最小=" & maxmin, "", 0)
                 e.DataRow("级别") = rr("级别")
             End If
             e.DataRow.Save()
