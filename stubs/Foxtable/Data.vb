@@ -11,6 +11,7 @@ Namespace Foxtable
         Public Shared Function Open(connectionString As String) As Database
             Dim d As New Database With {.File = FileSys.Map(Regex.Match(connectionString, "Data Source=([^;]*)").Groups(1).Value)}
             d.Data.ReadXml(d.File)
+            d.Data.AcceptChanges()
             For Each t As SD.DataTable In d.Data.Tables
                 t.PrimaryKey = {t.Columns("_Identify")}
             Next
