@@ -17,6 +17,10 @@ Namespace Foxtable
 
         Friend Sub Rebind()
             Binding.DataSource = DataTable.Base
+            For Each g In Grids
+                g.DataSource = Nothing
+                g.DataSource = Binding
+            Next
         End Sub
 
         Private Function Fire(Of T)(name As String, e As T) As T
