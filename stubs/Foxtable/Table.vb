@@ -181,8 +181,11 @@ Namespace Foxtable
             End Set
         End Property
 
+        ''' <summary>Mono orders equal DisplayIndexes by column, so each column in turn is sent past the end.</summary>
         Public Sub Move(index As Integer)
-            Quietly(Sub() Column.DisplayIndex = index)
+            Dim l = Column.DataGridView.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c IsNot Column).OrderBy(Function(c) c.DisplayIndex).ToList()
+            l.Insert(index, Column)
+            Quietly(Sub() l.ForEach(Sub(c) c.DisplayIndex = l.Count))
         End Sub
 
         Private Shared Sub Quietly(a As Action)
