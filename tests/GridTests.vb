@@ -19,10 +19,6 @@ Public Class GridTests
         g.GetType().GetMethod("OnCellFormatting", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(g, {Draw})
     End Function
 
-    Private Shared Sub Pick(t As String)
-        Host.Tabs.SelectedTab = Host.Tabs.TabPages.Cast(Of TabPage).First(Function(p) p.Text = t)
-    End Sub
-
     <Fact>
     Public Sub RetailRowsLoadSalesAndOpenAddWindow()
         OpenProject()
@@ -179,17 +175,17 @@ Public Class GridTests
     <Fact>
     Public Sub LayoutsAreSavedAndRestoredOnSwitching()
         OpenProject()
-        Pick("员工管理")
+        SelectTab("员工管理")
         Dim g = Tables("员工管理").Grids(0), d = DataTables("表设置")
         g.Columns("级别").DisplayIndex = 0 ' drag to the front (Mono keeps hidden _Identify first)
         Assert.Contains("|级别-1-100|姓名-2-100|", d.SQLFind("用户名='系统' and 表名='员工管理'")("设置"))
         g.Columns("姓名").Width = 150
         Assert.Equal("_Identify-0-100|级别-1-100|姓名-2-150|员工类型-3-100|", d.SQLFind("")("设置"))
         Assert.Equal(1, d.SQLCompute("count(0)"))
-        Pick("财务记录")
+        SelectTab("财务记录")
         Assert.Equal("财务记录", Vars("dqb"))
         Assert.True(Host.Open(Path.Combine(Root, "Project.xml")))
-        Pick("员工管理")
+        SelectTab("员工管理")
         g = Tables("员工管理").Grids(0)
         Assert.Equal({1, 2, 150}, {g.Columns("级别").DisplayIndex, g.Columns("姓名").DisplayIndex, g.Columns("姓名").Width})
     End Sub

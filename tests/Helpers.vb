@@ -54,6 +54,11 @@ Public Module Helpers
         g.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(DataGridViewCellEventArgs)}, Nothing).Invoke(g, {New DataGridViewCellEventArgs(g.Columns(col).Index, row)})
     End Sub
 
+    ''' <summary>Selects a table's tab in the main window.</summary>
+    Public Sub SelectTab(t As String)
+        Host.Tabs.SelectedTab = Host.Tabs.TabPages.Cast(Of TabPage).First(Function(p) p.Text = t)
+    End Sub
+
     ''' <summary>Clicks a toolbar item of an open form.</summary>
     Public Sub ClickItem(form As String, item As String)
         Forms(form).Strips("工具栏1").Items(item).Base.PerformClick()

@@ -35,7 +35,7 @@ Public Class RibbonTests
     Public Sub ToolButtonsReportOnTheCurrentTable()
         OpenProject()
         Tick()
-        Host.Tabs.SelectedTab = Host.Tabs.TabPages(3)
+        SelectTab("进货管理")
         For Each b In {"分组统计", "汇总模式", "交叉统计", "导出Excel"}
             MenuItem(b).PerformClick()
             Assert.Contains(b & ": 进货管理", Output)

@@ -20,10 +20,6 @@ Public Class ToolbarTests
         Return Forms(f).Strips("工具栏1").Base.Items.Cast(Of ToolStripItem).ToList()
     End Function
 
-    Private Shared Sub Show(t As String)
-        Host.Tabs.SelectedTab = Host.Tabs.TabPages.Cast(Of TabPage).First(Function(p) p.Text = t)
-    End Sub
-
     <Fact>
     Public Sub OpeningAFormBuildsItsToolbarFromItsRows()
         OpenProject()
@@ -68,7 +64,7 @@ Public Class ToolbarTests
         Assert.Equal(0, Cnt("进货管理"))
         ClickItem("进货管理", "保存数据")
         Assert.Equal(1, Cnt("进货管理"))
-        Show("进货管理")
+        SelectTab("进货管理")
         ClickItem("进货管理", "新增")
         Assert.Equal(2, t.Rows.Count)
         Assert.True(Forms("进货编辑").Opened)
@@ -142,7 +138,7 @@ Public Class ToolbarTests
         ClickItem("财务记录", "新增")
         t.Rows(0)("数量") = 1
         ClickItem("财务记录", "新增")
-        Show("财务记录")
+        SelectTab("财务记录")
         ClickItem("财务记录", "删除")
         ClickItem("财务记录", "保存数据")
         Assert.Equal(1, Cnt("财务记录"))
