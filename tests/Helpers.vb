@@ -8,7 +8,7 @@ Public Module Helpers
     Public ReadOnly Messages As New List(Of String)
     Private ReadOnly Log As New StringWriter
     Private NextAnswer As DialogResult = DialogResult.OK
-    Private Answerer As Timer
+    <ThreadStatic> Private Answerer As Timer
 
     ''' <summary>A fresh drives folder holding d/ (or the given drives), then the project opened from Project.xml.</summary>
     Public Function OpenProject(ParamArray drives() As String) As String
