@@ -415,7 +415,7 @@ Namespace Foxtable.WinForm
         End Sub
 
         Public Overloads Function Add(name As String, type As StripTypeEnum2, dock As DockStyle) As Strip
-            Dim s As New ToolStrip With {.Name = name}
+            Dim s As New ToolStrip With {.Name = name, .Stretch = True}
             Panel.Controls.Add(s)
             Add = New Strip With {.Base = s, .Items = New StripItems(Form, s.Items)}
             Add(Add)
