@@ -24,10 +24,6 @@ Public Class DataTests
         Return DataTables("仓库管理").SQLFind("大类='" & d & "'")("数量")
     End Function
 
-    Private Shared Function N(t$, Optional f$ = "") As Integer
-        Return DataTables(t).SQLCompute("count(0)", f)
-    End Function
-
     Private Shared Sub Gold()
         Add("客户级别管理", "级别|最小|最大", "金卡", 1000, 5000)
     End Sub
@@ -48,14 +44,14 @@ Public Class DataTests
         OpenProject()
         Dim r = Add("进货管理", K & "进货价|数量", "茶", "红茶", "斤", 12, 4)
         r.Save()
-        Assert.Equal(0, N("折扣提成管理") + N("仓库管理"))
+        Assert.Equal(0, SavedRows("折扣提成管理") + SavedRows("仓库管理"))
         r("数量") = 5
         r.Save()
         Dim z = DataTables("折扣提成管理").SQLFind("大类='茶'")
         Assert.Equal("红茶 斤 12 5", V(z, "小类|单位|最后一次进货价") & " " & Kc("茶"))
         r("进货价") = 13
         r.Save()
-        Assert.Equal("1 13 10", N("折扣提成管理") & " " & z("最后一次进货价") & " " & Kc("茶"))
+        Assert.Equal("1 13 10", SavedRows("折扣提成管理") & " " & z("最后一次进货价") & " " & Kc("茶"))
     End Sub
 
     <Fact>
@@ -98,7 +94,7 @@ Public Class DataTests
         OpenProject()
         Dim r = Add("销售记录", "大类", "茶")
         r.Save()
-        Assert.Equal(0, N("仓库管理"))
+        Assert.Equal(0, SavedRows("仓库管理"))
         S(r, "小类|单位|数量", "红茶", "斤", 3).Save()
         Assert.Equal(-3.0, Kc("茶"))
         r("数量") = 5
@@ -108,7 +104,7 @@ Public Class DataTests
         r.Save()
         Assert.Equal("0 -5", Kc("茶") & " " & Kc("花茶"))
         Add("销售记录", K & "数量", "初始费用", "计费", "计时中", 2).Save()
-        Assert.Equal(2, N("仓库管理"))
+        Assert.Equal(2, SavedRows("仓库管理"))
     End Sub
 
     <Fact>
@@ -119,8 +115,8 @@ Public Class DataTests
         r.Save()
         Add("财务记录", "收支", "x").Save()
         Add("财务记录", "收支", "支出").Save()
-        Assert.Equal(2, N("财务记录", "收支='收入'"))
-        Assert.Equal(1, N("财务记录", "收支='支出'"))
+        Assert.Equal(2, SavedRows("财务记录", "收支='收入'"))
+        Assert.Equal(1, SavedRows("财务记录", "收支='支出'"))
     End Sub
 
     <Fact>
@@ -132,7 +128,7 @@ Public Class DataTests
         Assert.Equal("已存在:    茶\红茶\斤", Messages.Single())
         Assert.Equal("两", r("单位"))
         r("单位") = "克"
-        Assert.Equal(1, N("折扣提成管理", "单位='克'"))
+        Assert.Equal(1, SavedRows("折扣提成管理", "单位='克'"))
     End Sub
 
     <Fact>
@@ -188,7 +184,7 @@ Public Class DataTests
         Functions.Execute("A1ITOP3bS0W7kCYGU", "139")
         Assert.Equal("1500 1200 250 金卡", V(DataTables("客户管理").SQLFind("手机号码='139'"), "总充值金额|剩余金额|总消费金额|级别"))
         Functions.Execute("A1ITOP3bS0W7kCYGU", "138")
-        Assert.Equal(1, N("客户管理") * DataTables("客户管理").DataRows.Count)
+        Assert.Equal(1, SavedRows("客户管理") * DataTables("客户管理").DataRows.Count)
     End Sub
 
     <Fact>
@@ -214,7 +210,7 @@ Public Class DataTests
         File.Copy(Path.Combine(f, "茶室管理数据库.mdb"), Path.Combine(f, "db2.mdb"))
         For Each x In {4, 6}
             Functions.Execute("AqTH08hY0TnRBvyXw", "充值记录")
-            Assert.Equal(x, N("充值记录"))
+            Assert.Equal(x, SavedRows("充值记录"))
         Next
         Assert.Equal(900.0, DataTables("充值记录").SQLCompute("sum(金额)"))
         Assert.Equal(6, DataTables("充值记录").DataRows.Select(Function(x) x("_Identify")).Distinct().Count())

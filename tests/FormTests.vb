@@ -51,7 +51,7 @@ Public Class FormTests
         Assert.Equal(-2.0, DataTables("销售记录").DataRows.Single()("数量"))
         Yes("退货操作", "删除")
         Assert.Equal(0.0, DataTables("销售记录").SQLFind("_Identify=" & k)("已退"))
-        Assert.Equal(1, DataTables("销售记录").SQLCompute("count(0)"))
+        Assert.Equal(1, SavedRows("销售记录"))
     End Sub
 
     <Fact>
@@ -77,7 +77,7 @@ Public Class FormTests
         Tables("销售记录").Grids(1).SelectAll()
         Yes(F, "删除物品")
         Assert.Equal("初始费用", DataTables("销售记录").DataRows.Single()("大类"))
-        Assert.Equal(1, DataTables("销售记录").SQLCompute("count(0)"))
+        Assert.Equal(1, SavedRows("销售记录"))
     End Sub
 
     <Fact>
@@ -98,7 +98,7 @@ Public Class FormTests
         Assert.True(Forms("开启位置").Opened)
         Yes("房间管理", "删除包厢")
         Assert.Equal("2", l.Items.Cast(Of ListViewItem).Single().Name)
-        Assert.Equal(1, DataTables("房间管理").SQLCompute("count(0)"))
+        Assert.Equal(1, SavedRows("房间管理"))
         ClickItem("房间管理", "新增包厢")
         Assert.Equal(2, DataTables("房间管理").DataRows.Count)
         Assert.True(Forms("房间编辑窗口").Opened)

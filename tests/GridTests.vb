@@ -181,7 +181,7 @@ Public Class GridTests
         Assert.Contains("|级别-1-100|姓名-2-100|", d.SQLFind("用户名='系统' and 表名='员工管理'")("设置"))
         g.Columns("姓名").Width = 150
         Assert.Equal("_Identify-0-100|级别-1-100|姓名-2-150|员工类型-3-100|", d.SQLFind("")("设置"))
-        Assert.Equal(1, d.SQLCompute("count(0)"))
+        Assert.Equal(1, SavedRows("表设置"))
         SelectTab("财务记录")
         Assert.Equal("财务记录", Vars("dqb"))
         Assert.True(Host.Open(Path.Combine(Root, "Project.xml")))

@@ -54,6 +54,11 @@ Public Module Helpers
         g.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(DataGridViewCellEventArgs)}, Nothing).Invoke(g, {New DataGridViewCellEventArgs(g.Columns(col).Index, row)})
     End Sub
 
+    ''' <summary>How many rows the table has in the database (that match the filter).</summary>
+    Public Function SavedRows(t As String, Optional filter As String = "") As Integer
+        Return DataTables(t).SQLCompute("count(0)", filter)
+    End Function
+
     ''' <summary>Selects a table's tab in the main window.</summary>
     Public Sub SelectTab(t As String)
         Host.Tabs.SelectedTab = Host.Tabs.TabPages.Cast(Of TabPage).First(Function(p) p.Text = t)

@@ -28,13 +28,13 @@ Public Class StartTests
         Dim sale = DataTables("销售记录").AddNew()
         DataTables("零售物品").AddNew().Save()
         DataTables("员工管理").AddNew().Save()
-        Assert.Equal(1, DataTables("销售记录").SQLCompute("count(0)"))
+        Assert.Equal(1, SavedRows("销售记录"))
         Assert.True(Host.Open(Path.Combine(Root, "Project.xml")))
         Assert.Equal(0, DataTables("销售记录").DataRows.Count)
         Assert.Equal(0, DataTables("零售物品").DataRows.Count)
         Assert.Equal(1, DataTables("员工管理").DataRows.Count)
         Assert.Equal(25, DataTables("顶部设置").DataRows.Count)
-        Assert.Equal(DataTables("窗口按键设置").SQLCompute("count(0)"), DataTables("窗口按键设置").DataRows.Count)
+        Assert.Equal(SavedRows("窗口按键设置"), DataTables("窗口按键设置").DataRows.Count)
     End Sub
 
     <Fact>

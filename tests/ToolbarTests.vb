@@ -2,10 +2,6 @@ Imports System.IO
 Imports Foxtable
 
 Public Class ToolbarTests
-    Private Shared Function Cnt(t As String) As Integer
-        Return DataTables(t).SQLCompute("count(0)")
-    End Function
-
     Private Shared Sub Del(f As String, t As String, ParamArray rows() As Integer)
         Dim g = Tables(t).Grids.Last()
         g.ClearSelection()
@@ -61,16 +57,16 @@ Public Class ToolbarTests
             t.Rows(0)(c) = 5
             Assert.Equal(c & " 不能为空,请填写后保存!", Messages.Last)
         Next
-        Assert.Equal(0, Cnt("进货管理"))
+        Assert.Equal(0, SavedRows("进货管理"))
         ClickItem("进货管理", "保存数据")
-        Assert.Equal(1, Cnt("进货管理"))
+        Assert.Equal(1, SavedRows("进货管理"))
         SelectTab("进货管理")
         ClickItem("进货管理", "新增")
         Assert.Equal(2, t.Rows.Count)
         Assert.True(Forms("进货编辑").Opened)
         Del("进货管理", "进货管理", 0, 1)
         Assert.Equal(0, t.Rows.Count)
-        Assert.Equal(0, Cnt("进货管理"))
+        Assert.Equal(0, SavedRows("进货管理"))
         Assert.Equal("确定删除行?", Messages.Last)
     End Sub
 
@@ -83,14 +79,14 @@ Public Class ToolbarTests
                 If n = "仓库管理" Then DataTables(n).AddNew() Else ClickItem(n, "新增")
             Next
             ClickItem(n, "保存数据")
-            Assert.Equal(3, Cnt(n))
+            Assert.Equal(3, SavedRows(n))
             Answer(DialogResult.No)
             ClickItem(n, "删除")
             Del(n, n, 1, 2)
             Assert.Equal(1, Tables(n).Rows.Count)
-            Assert.Equal(If(n = "仓库管理", 1, 3), Cnt(n))
+            Assert.Equal(If(n = "仓库管理", 1, 3), SavedRows(n))
             ClickItem(n, "保存数据")
-            Assert.Equal(1, Cnt(n))
+            Assert.Equal(1, SavedRows(n))
         Next
         Assert.Equal(6, Messages.Where(Function(m) m = "确定删除行?").Count)
     End Sub
@@ -104,14 +100,14 @@ Public Class ToolbarTests
         t.Rows(1)("级别") = "VIP"
         DataTables("赠送管理").AddNew()
         ClickItem("客户级别管理", "保存数据")
-        Assert.Equal(1, Cnt("赠送管理"))
+        Assert.Equal(1, SavedRows("赠送管理"))
         Assert.True(Tables("折扣提成管理").Cols.Contains("客户折扣_VIP"))
         Answer(DialogResult.No)
         ClickItem("客户级别管理", "删除")
         Del("客户级别管理", "客户级别管理", 1)
         Assert.Equal(1, t.Rows.Count)
         ClickItem("客户级别管理", "保存数据")
-        Assert.Equal(1, Cnt("客户级别管理"))
+        Assert.Equal(1, SavedRows("客户级别管理"))
         Assert.False(Tables("折扣提成管理").Cols.Contains("客户折扣_VIP"))
     End Sub
 
@@ -122,12 +118,12 @@ Public Class ToolbarTests
         DataTables("赠送管理").AddNew().Save()
         Forms("客户级别赠送管理").Open()
         Del("客户级别赠送管理", "客户级别赠送管理_table2", 1)
-        Assert.Equal(1, Cnt("赠送管理"))
+        Assert.Equal(1, SavedRows("赠送管理"))
         Tables("客户级别管理").AddNew()
         DataTables("赠送管理").AddNew()
         ClickItem("客户级别赠送管理", "保存数据")
-        Assert.Equal(2, Cnt("客户级别管理"))
-        Assert.Equal(2, Cnt("赠送管理"))
+        Assert.Equal(2, SavedRows("客户级别管理"))
+        Assert.Equal(2, SavedRows("赠送管理"))
     End Sub
 
     <Fact>
@@ -141,7 +137,7 @@ Public Class ToolbarTests
         SelectTab("财务记录")
         ClickItem("财务记录", "删除")
         ClickItem("财务记录", "保存数据")
-        Assert.Equal(1, Cnt("财务记录"))
+        Assert.Equal(1, SavedRows("财务记录"))
         Assert.Equal(1, DataTables("财务记录").SQLFind("")("数量"))
     End Sub
 
