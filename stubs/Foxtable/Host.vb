@@ -29,7 +29,7 @@ Namespace Foxtable
             If Watcher IsNot Nothing Then Watcher.Dispose()
             DataTables = New DataTableCollection : Tables = New Coll(Of Table) : Forms = New Coll(Of WinForm.Form)
             Vars = New VarCollection : RibbonTabs = New Coll(Of RibbonMenu.Tab) : CurrentTable = Nothing
-            Dim c As New BeforeConnectOuterDataSourceEventArgs With {.ConnectionName = "db", .ProjectPath = ProjectPath}
+            Dim c As New BeforeConnectOuterDataSourceEventArgs With {.ProjectPath = ProjectPath}
             Raise("Project", "BeforeConnectOuterDataSource", c)
             If c.ConnectionString Is Nothing Then Return False
             Db = Database.Open(c.ConnectionString)
@@ -291,7 +291,7 @@ Namespace Foxtable
     End Class
 
     Public Class BeforeConnectOuterDataSourceEventArgs
-        Public ConnectionName, ProjectPath, ConnectionString As String
+        Public ProjectPath, ConnectionString As String
     End Class
 
     Public Class BeforeLoadOuterTableEventArgs
