@@ -122,13 +122,14 @@ Public Class DataTests
     <Fact>
     Public Sub DiscountItemsStayUnique()
         OpenProject()
-        Add("折扣提成管理", K, "茶", "红茶", "斤")
+        Dim f = Add("折扣提成管理", K, "茶", "红茶", "斤")
         Dim r = Add("折扣提成管理", K, "茶", "红茶", "两")
         r("单位") = "斤"
         Assert.Equal("已存在:    茶\红茶\斤", Messages.Single())
         Assert.Equal("两", r("单位"))
         r("单位") = "克"
-        Assert.Equal(1, SavedRows("折扣提成管理", "单位='克'"))
+        f("单位") = "罐"
+        Assert.Equal(2, SavedRows("折扣提成管理", "单位 in ('克','罐')"))
     End Sub
 
     <Fact>
@@ -137,6 +138,7 @@ Public Class DataTests
         Gold()
         Dim c = Add("客户管理", "姓名|手机号码", "张三", "139")
         Assert.Equal("普通 0 0 0", V(c, "级别|剩余金额|总充值金额|总消费金额"))
+        c.Save()
         Dim d = Add("客户管理", "手机号码|姓名", "139", "张三")
         Assert.Equal({"139     已存在这个手机号码:   139  ! ", "张三     已存在这个姓名:   张三  ! "}, Messages)
         Assert.Equal(" ", V(d, "手机号码|姓名"))

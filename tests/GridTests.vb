@@ -50,7 +50,8 @@ Public Class GridTests
         Dim t = Tables("客户级别管理"), g = t.Grids(0), f = Forms("客户级别赠送管理")
         f.Open()
         t.AddNew()("级别") = "金卡"
-        Assert.Equal("金卡", DataTables("客户级别管理").SQLFind("_Identify=2")("级别"))
+        t.Rows(0)("最大") = 2500
+        Assert.Equal("金卡 2500", DataTables("客户级别管理").SQLFind("_Identify=2")("级别") & " " & DataTables("客户级别管理").SQLFind("_Identify=1")("最大"))
         g.CurrentCell = g("级别", 0)
         Assert.Equal("普通", Vals("赠送管理", "级别"))
         g.CurrentCell = g("级别", 1)

@@ -262,6 +262,7 @@ Namespace Foxtable
         End Sub
 
         Public Sub Save()
+            R.EndEdit()
             If R.RowState = SD.DataRowState.Detached OrElse R.RowState = SD.DataRowState.Unchanged Then Return
             If Not DataTable.Loaded Then
                 R.AcceptChanges()
