@@ -48,6 +48,7 @@ Public Class FormTests
         Forms("退货操作").Open()
         ClickItem("退货操作", "新增")
         Assert.True(Forms("新增退货操作窗口").Opened)
+        Assert.False(Forms("新增退货操作窗口").Controls("Button3").Enabled)
         Assert.Equal(-2.0, DataTables("销售记录").DataRows.Single()("数量"))
         Yes("退货操作", "删除")
         Assert.Equal(0.0, DataTables("销售记录").SQLFind("_Identify=" & k)("已退"))

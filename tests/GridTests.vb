@@ -101,18 +101,17 @@ Public Class GridTests
     <Fact>
     Public Sub ReturnButtonOnlyWhileSomethingIsLeft()
         OpenProject()
-        For Each k In {1, 2}
+        For Each k In {2, 1}
             Dim r = DataTables("销售记录").AddNew()
             r("数量") = 2 : r("已退") = k
         Next
         Dim f = Forms("新增退货操作窗口")
         f.Open()
         Dim t = Tables("新增退货操作窗口_Table1"), g = t.Grids(0), b = f.Controls("Button3")
-        g.CurrentCell = g("数量", 1)
         Assert.False(b.Enabled)
-        g.CurrentCell = g("数量", 0)
+        g.CurrentCell = g("数量", 1)
         Assert.True(b.Enabled)
-        t.Rows(1).Delete()
+        t.Rows(0).Delete()
         Assert.True(b.Enabled)
         t.Rows(0).Delete()
         Assert.False(b.Enabled)

@@ -114,8 +114,10 @@ Public Class ToolbarTests
     <Fact>
     Public Sub GiftToolbarDeletesGiftsAndSavesBothTables()
         OpenProject()
-        DataTables("赠送管理").AddNew().Save()
-        DataTables("赠送管理").AddNew().Save()
+        For i = 1 To 2
+            DataTables("赠送管理").AddNew()("级别") = "普通"
+        Next
+        DataTables("赠送管理").Save()
         Forms("客户级别赠送管理").Open()
         Del("客户级别赠送管理", "客户级别赠送管理_table2", 1)
         Assert.Equal(1, SavedRows("赠送管理"))

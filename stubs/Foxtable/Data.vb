@@ -60,6 +60,9 @@ Namespace Foxtable
 
         Public Sub Load(Optional async As Boolean = False, Optional x As Object = Nothing)
             Fill(LoadFilter, True)
+            For Each t In Tables.L.Where(Function(o) o.DataTable Is Me)
+                t.CurrentChanged()
+            Next
         End Sub
 
         Public Sub AppendLoad(filter As String)

@@ -11,8 +11,12 @@ Namespace Foxtable
             Me.Name = name
             DataTable = dt
             Me.Form = form
-            AddHandler Binding.CurrentChanged, Sub() Fire("CurrentChanged", New TableEventArgs With {.Table = Me, .Form = form})
+            AddHandler Binding.CurrentChanged, Sub() CurrentChanged()
             Rebind()
+        End Sub
+
+        Friend Sub CurrentChanged()
+            Fire("CurrentChanged", New TableEventArgs With {.Table = Me, .Form = Form})
         End Sub
 
         Friend Sub Rebind()

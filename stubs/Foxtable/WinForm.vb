@@ -63,6 +63,9 @@ Namespace Foxtable.WinForm
             AddHandler BaseForm.FormClosed, Sub() Tables.L.RemoveAll(Function(t) t.Form Is Me)
             BaseForm.Show()
             Host.Quiet = q
+            For Each t In Ctls.Values.OfType(Of Table)
+                t.Table.CurrentChanged()
+            Next
             Dim fs = Host.Xml.<Forms>(0)
             Functions.Execute(fs.@Load, Me)
             For Each f In If(Def.@Load, "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
