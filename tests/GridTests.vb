@@ -173,21 +173,19 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub LayoutsAreSavedAndRestoredOnSwitching()
+    Public Sub LayoutsAreSavedAndRestored()
         OpenProject()
-        SelectTab("员工管理")
-        Dim g = Tables("员工管理").Grids(0), d = DataTables("表设置")
-        g.Columns("级别").DisplayIndex = 0 ' drag to the front (Mono keeps hidden _Identify first)
-        Assert.Contains("|级别-1-100|姓名-2-100|", d.SQLFind("用户名='系统' and 表名='员工管理'")("设置"))
-        g.Columns("姓名").Width = 150
-        Assert.Equal("_Identify-0-100|级别-1-100|姓名-2-150|员工类型-3-100|", d.SQLFind("")("设置"))
+        Dim g = Tables("零售物品").Grids(0), d = DataTables("表设置")
+        g.Columns("手机号码").DisplayIndex = 0 ' drag to the front (Mono keeps hidden _Identify first)
+        Assert.Contains("|手机号码-1-100|记录码-2-100|", d.SQLFind("用户名='系统' and 表名='零售物品'")("设置"))
+        g.Columns("记录码").Width = 150
+        Assert.Equal("_Identify-0-100|手机号码-1-100|记录码-2-150|客户名称-3-100|", d.SQLFind("")("设置"))
         Assert.Equal(1, SavedRows("表设置"))
         SelectTab("财务记录")
         Assert.Equal("财务记录", Vars("dqb"))
         Assert.True(Host.Open(Path.Combine(Root, "Project.xml")))
-        SelectTab("员工管理")
-        g = Tables("员工管理").Grids(0)
-        Assert.Equal({1, 2, 150}, {g.Columns("级别").DisplayIndex, g.Columns("姓名").DisplayIndex, g.Columns("姓名").Width})
+        g = Tables("零售物品").Grids(0)
+        Assert.Equal({1, 2, 150}, {g.Columns("手机号码").DisplayIndex, g.Columns("记录码").DisplayIndex, g.Columns("记录码").Width})
     End Sub
 
     <Fact>

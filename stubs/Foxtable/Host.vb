@@ -74,6 +74,7 @@ Namespace Foxtable
             Watcher.EnableRaisingEvents = True
             Window.Show()
             Quiet = False
+            Raise("Project", "CurrentTableChanged")
             Return True
         End Function
 
