@@ -84,25 +84,27 @@ Public Class FormTests
     <Fact>
     Public Sub RoomsOpenAddAndDelete()
         OpenProject()
-        Add("房间管理", "序号", "1", "状态", "空闲")
-        Add("房间管理", "序号", "2", "状态", "进行")
+        Add("房间管理", "序号", "1", "状态", "进行")
+        Add("房间管理", "序号", "2", "状态", "空闲")
         Forms("房间管理").Open()
         Dim l = LV().List
         ClickItem("房间管理", "删除包厢")
-        l.Items(1).Selected = True
+        l.Items(0).Selected = True
         ClickItem("房间管理", "开启包厢")
         Assert.Equal({"请先选择要删除的房间!", "此房间状态 不是 空闲!"}, Messages)
         Assert.False(Forms("开启位置").Opened)
-        l.Items(1).Selected = False
-        l.Items(0).Selected = True
+        l.Items(0).Selected = False
+        l.Items(1).Selected = True
         ClickItem("房间管理", "开启包厢")
-        Assert.True(Forms("开启位置").Opened)
+        Assert.Equal("2", Forms("开启位置").Controls("序号").Text)
         Yes("房间管理", "删除包厢")
-        Assert.Equal("2", l.Items.Cast(Of ListViewItem).Single().Name)
+        Assert.Equal("1", l.Items.Cast(Of ListViewItem).Single().Name)
         Assert.Equal(1, SavedRows("房间管理"))
         ClickItem("房间管理", "新增包厢")
-        Assert.Equal(2, DataTables("房间管理").DataRows.Count)
-        Assert.True(Forms("房间编辑窗口").Opened)
+        Dim e = Forms("房间编辑窗口")
+        e.Controls("序号").Text = "9"
+        e.Controls("初始费用").Text = "25"
+        Assert.Equal(25.0, DataTables("房间管理").Find("序号='9'")("初始费用"))
     End Sub
 
     <Fact>
@@ -150,7 +152,9 @@ Public Class FormTests
         Assert.Equal("单位", f.Controls("单位txt").Text)
         Assert.Equal(185, f.BaseForm.Height)
         f.Controls("大类").Text = "茶"
-        Assert.Equal("茶", Tables("进货管理").Current("大类"))
+        f.Controls("进货价").Text = "3"
+        f.Controls("数量").Text = "4"
+        Assert.Equal("茶 12", Tables("进货管理").Current("大类") & " " & f.Controls("金额").Text)
         For Each e In Forms
             If e.Def.@Edit Is Nothing Then Continue For
             e.Open()

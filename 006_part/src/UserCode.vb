@@ -867,6 +867,7 @@ Public Module UserCode
                             Return 1
                         End If
 
+                        OO_00oOO.Tables("房间管理").Position = OO_00oOO.Tables("房间管理").FindRow(dr)
                         OO_00oOO.Forms("开启位置").Open(Integer.MaxValue, Integer.MaxValue)
 
 

@@ -12,6 +12,7 @@ Namespace Foxtable
             DataTable = dt
             Me.Form = form
             AddHandler Binding.CurrentChanged, Sub() CurrentChanged()
+            AddHandler Binding.ListChanged, Sub(s, e) If e.ListChangedType = ComponentModel.ListChangedType.ItemMoved AndAlso e.OldIndex = Position Then Position = e.NewIndex
             Rebind()
         End Sub
 
@@ -94,6 +95,19 @@ Namespace Foxtable
             End Get
         End Property
 
+        Public Property Position As Integer
+            Get
+                Return Binding.Position
+            End Get
+            Set(value As Integer)
+                Binding.Position = value
+            End Set
+        End Property
+
+        Public Function FindRow(r As DataRow) As Integer
+            Return Rows.FindIndex(Function(x) x.DataRow.R Is r.R)
+        End Function
+
         Public Property Sort As String
             Get
                 Return Binding.Sort
@@ -124,7 +138,7 @@ Namespace Foxtable
 
         Public Function AddNew() As Row
             Dim d = DataTable.AddNew()
-            Binding.Position = Rows.FindIndex(Function(r) r.DataRow.R Is d.R)
+            Position = FindRow(d)
             Return Current
         End Function
     End Class

@@ -214,7 +214,13 @@ Namespace Foxtable.WinForm
         Public WriteOnly Property BindingField As String
             Set(value As String)
                 Dim p = value.Split("."c)
-                Base.DataBindings.Add(If(TypeOf Base Is SWF.DateTimePicker, "Value", "Text"), Tables(p(0)).Binding, p(1), True, DataSourceUpdateMode.OnPropertyChanged)
+                Dim b = Base.DataBindings.Add(If(TypeOf Base Is SWF.DateTimePicker, "Value", "Text"), Tables(p(0)).Binding, p(1), True, DataSourceUpdateMode.OnPropertyChanged)
+                AddHandler Tables(p(0)).Binding.ListChanged, Sub()
+                                                                  If Base.Focused Then Return
+                                                                  b.DataSourceUpdateMode = DataSourceUpdateMode.Never
+                                                                  b.ReadValue()
+                                                                  b.DataSourceUpdateMode = DataSourceUpdateMode.OnPropertyChanged
+                                                              End Sub
             End Set
         End Property
     End Class
