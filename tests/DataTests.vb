@@ -48,10 +48,13 @@ Public Class DataTests
         r("数量") = 5
         r.Save()
         Dim z = DataTables("折扣提成管理").SQLFind("大类='茶'")
-        Assert.Equal("红茶 斤 12 5", V(z, "小类|单位|最后一次进货价") & " " & Kc("茶"))
+        Assert.Equal("红茶 斤 12 1", V(z, "小类|单位|最后一次进货价") & " " & Kc("茶"))
         r("进货价") = 13
         r.Save()
-        Assert.Equal("1 13 10", SavedRows("折扣提成管理") & " " & z("最后一次进货价") & " " & Kc("茶"))
+        Assert.Equal("1 13 1", SavedRows("折扣提成管理") & " " & z("最后一次进货价") & " " & Kc("茶"))
+        r.Delete()
+        r.Save()
+        Assert.Equal(-4.0, Kc("茶"))
     End Sub
 
     <Fact>
@@ -161,16 +164,17 @@ Public Class DataTests
         Assert.Equal("4 Unchanged", Kc("茶") & " " & p.DataRow.RowState.ToString())
         p("数量") = 6
         Functions.Execute("A6jdyOuBve8zX1i5s", p)
-        Assert.Equal(12.0, Kc("茶")) ' +2 here, +6 by 002's save of the edited row
+        Assert.Equal(8.0, Kc("茶")) ' +2 here, +2 by 002's save of the edited row
         Assert.Equal("一样,不用保存操作", Functions.Execute("A6jdyOuBve8zX1i5s", p))
         p("大类") = "花茶"
         Functions.Execute("A6jdyOuBve8zX1i5s", p)
-        Assert.Equal("6 12", Kc("茶") & " " & Kc("花茶"))
-        Dim s = Add("销售记录", K & "数量", "茶", "红茶", "斤", 3)
+        Assert.Equal("-4 12", Kc("茶") & " " & Kc("花茶"))
+        Dim s = Add("销售记录", K & "数量", "初始费用", "红茶", "斤", 3)
         s.Save()
+        s("大类") = "茶"
         s("数量") = 5
         Functions.Execute("A6jdyOuBve8zX1i5s", s)
-        Assert.Equal("1 Modified", Kc("茶") & " " & s.DataRow.RowState.ToString())
+        Assert.Equal("-9 3 Modified", Kc("茶") & " " & Kc("初始费用") & " " & s.DataRow.RowState.ToString())
     End Sub
 
     <Fact>

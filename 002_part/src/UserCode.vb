@@ -67,7 +67,7 @@ Public Module UserCode
         Dim Sl As Integer
         Dim kcdr As Foxtable.DataRow
         dr = e.DataRow
-        If Not dr.RowState = Foxtable.DataRowState.Modified Then
+        If dr.RowState = Foxtable.DataRowState.Modified OrElse dr.RowState = Foxtable.DataRowState.Deleted Then
 
             Dim Oldlb, Oldxl, Olddw As String
             Dim Oldsl As Integer
@@ -96,6 +96,10 @@ Public Module UserCode
                 kcdr.Save()
             End If
 
+        End If
+
+        If dr.RowState = Foxtable.DataRowState.Deleted Then
+            Exit Sub
         End If
 
         Lb = dr.Item("大类")

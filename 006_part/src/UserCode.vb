@@ -331,7 +331,7 @@ Public Module UserCode
             If dr Is Nothing Then
                 dr = OO_00oOO.DataTables("仓库管理").AddNew
                 For i = 0 To CompareField.Length - 1
-                    dr(CompareField(i)) = Row(CompareField(i))
+                    dr(CompareField(i)) = IIf(Row.DataRow.OriginalIsNull(CompareField(i)), Row(CompareField(i)), Row.DataRow.OriginalValue(CompareField(i)))
                 Next
                 ' An old item that no longer exists starts at -oldNum.
                 dr("数量") = 0 - oldNum
