@@ -150,7 +150,7 @@ Public Class FormTests
         Assert.IsType(Of WinForm.DateTimePicker)(f.Controls("进货日期"))
         Assert.IsType(Of WinForm.ComboBox)(f.Controls("大类"))
         Assert.Equal("单位", f.Controls("单位txt").Text)
-        Assert.Equal(185, f.BaseForm.Height)
+        Assert.Equal(223, f.BaseForm.Height)
         f.Controls("大类").Text = "茶"
         f.Controls("进货价").Text = "3"
         f.Controls("数量").Text = "4"

@@ -213,7 +213,7 @@ Public Module UserCode
         Next
 
         '调整窗口大小
-        Form.BaseForm.Height = BaseY + 70
+        Form.BaseForm.Height = colY + 70
 
     End Function
 
