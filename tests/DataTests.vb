@@ -147,6 +147,11 @@ Public Class DataTests
         Assert.Equal(" ", V(d, "手机号码|姓名"))
         Assert.Equal("金卡 普通 金卡", String.Join(" ", {1000, 999, 9000}.Select(Function(x) S(c, "总充值金额", x)("级别"))))
         Assert.Equal("金卡", DataTables("客户管理").SQLFind("姓名='张三'")("级别"))
+        For Each b In Tables("客户级别管理").Rows.ToList()
+            b.Delete()
+            b.Save()
+        Next
+        Assert.Equal("金卡", S(c, "总充值金额", 50)("级别"))
     End Sub
 
     <Fact>

@@ -36,7 +36,9 @@ Public Module UserCode
                 ' Reached when the total matches no band.
                 Dim maxmin As Double = DataTables("客户级别管理").SQLCompute("max(最小)")
                 rr = DataTables("客户级别管理").SQLFind("最小=" & maxmin, "", 0)
-                e.DataRow("级别") = rr("级别")
+                If Not rr Is Nothing Then
+                    e.DataRow("级别") = rr("级别")
+                End If
             End If
             e.DataRow.Save()
         End If
