@@ -53,7 +53,7 @@ Public Module UserCode
 
             If e.NewValue > l_TotalRtnQty Then
                 e.Cancel = True
-                MessageBox.Show("当前退货数量大于 可退货数量:请检查!" & vbCrLf & "销售数量: " & l_DataRow("数量") & vbCrLf & "已退数量: " & l_CurrentRtnQty & vbCrLf & "当前退货数量:" & e.NewValue)
+                MessageBox.Show("当前退货数量大于 可退货数量:请检查!" & vbCrLf & "销售数量: " & If(l_DataRow Is Nothing, 0, l_DataRow("数量")) & vbCrLf & "已退数量: " & l_CurrentRtnQty & vbCrLf & "当前退货数量:" & e.NewValue)
             End If
 
         End If

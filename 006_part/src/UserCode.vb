@@ -473,8 +473,8 @@ Public Module UserCode
             End If
 
             gpItem = OO_00oOO.RibbonTabs(r("功能区"))(r("功能组"))
-            If GDict.ContainsKey(gpItem.Name) = False Then
-                GDict.Add(gpItem.Name, gpItem)
+            If GDict.ContainsKey(tbItem.Name & "|" & gpItem.Name) = False Then
+                GDict.Add(tbItem.Name & "|" & gpItem.Name, gpItem)
             End If
 
             Dim c2 As New RibbonMenu.ToggleButton(r("按键名"))

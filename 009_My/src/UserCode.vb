@@ -13,7 +13,7 @@ Public Module UserCode
                 e.Col.ComboList = ""
             Else
                 ' Only levels already used by rows with this row's type are offered.
-                e.Col.ComboList = e.Table.DataTable.GetComboListString("级别", "员工类型='" & e.Row("员工类型") & "'", "")
+                e.Col.ComboList = e.Table.DataTable.GetComboListString("级别", "员工类型='" & Replace(e.Row("员工类型"), "'", "''") & "'", "")
             End If
         End If
 
