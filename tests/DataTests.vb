@@ -165,20 +165,20 @@ Public Class DataTests
     Public Sub StockFunctionForPurchasesAndSales()
         OpenProject()
         Dim p = Add("进货管理", K & "数量", "茶", "红茶", "斤", 4)
-        Functions.Execute("A6jdyOuBve8zX1i5s", p)
+        Functions.Execute("库存更新", p)
         Assert.Equal("4 Unchanged", Kc("茶") & " " & p.DataRow.RowState.ToString())
         p("数量") = 6
-        Functions.Execute("A6jdyOuBve8zX1i5s", p)
+        Functions.Execute("库存更新", p)
         Assert.Equal(8.0, Kc("茶")) ' +2 here, +2 by 002's save of the edited row
-        Assert.Equal("一样,不用保存操作", Functions.Execute("A6jdyOuBve8zX1i5s", p))
+        Assert.Equal("一样,不用保存操作", Functions.Execute("库存更新", p))
         p("大类") = "花茶"
-        Functions.Execute("A6jdyOuBve8zX1i5s", p)
+        Functions.Execute("库存更新", p)
         Assert.Equal("-4 12", Kc("茶") & " " & Kc("花茶"))
         Dim s = Add("销售记录", K & "数量", "初始费用", "红茶", "斤", 3)
         s.Save()
         s("大类") = "茶"
         s("数量") = 5
-        Functions.Execute("A6jdyOuBve8zX1i5s", s)
+        Functions.Execute("库存更新", s)
         Assert.Equal("-9 3 Modified", Kc("茶") & " " & Kc("初始费用") & " " & s.DataRow.RowState.ToString())
     End Sub
 
@@ -192,9 +192,9 @@ Public Class DataTests
         Add("充值记录", "手机号码|金额", "139", 500).Save()
         Add("销售记录", "手机号码|实收金额", "139", 300).Save()
         Add("销售记录", "手机号码|实收金额", "139", -50).Save()
-        Functions.Execute("A1ITOP3bS0W7kCYGU", "139")
+        Functions.Execute("客户金额更新", "139")
         Assert.Equal("1500 1200 250 金卡", V(DataTables("客户管理").SQLFind("手机号码='139'"), "总充值金额|剩余金额|总消费金额|级别"))
-        Functions.Execute("A1ITOP3bS0W7kCYGU", "138")
+        Functions.Execute("客户金额更新", "138")
         Assert.Equal(1, SavedRows("客户管理") * DataTables("客户管理").DataRows.Count)
     End Sub
 
@@ -220,7 +220,7 @@ Public Class DataTests
         Add("充值记录", "手机号码|金额", "138", 200).Save()
         File.Copy(Path.Combine(f, "茶室管理数据库.mdb"), Path.Combine(f, "db2.mdb"))
         For Each x In {4, 6}
-            Functions.Execute("AqTH08hY0TnRBvyXw", "充值记录")
+            Functions.Execute("导入", "充值记录")
             Assert.Equal(x, SavedRows("充值记录"))
         Next
         Assert.Equal(900.0, DataTables("充值记录").SQLCompute("sum(金额)"))

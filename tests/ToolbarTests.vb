@@ -37,7 +37,7 @@ Public Class ToolbarTests
         Assert.True(s(0).Enabled)
         Assert.False(s(4).Enabled)
         For Each r In DataTables("窗口按键设置").DataRows : r.Delete() : r.Save() : Next
-        Functions.Execute("ARqcfPHd7oHTQx4Fl", Forms("仓库管理"))
+        Functions.Execute("工具栏生成", Forms("仓库管理"))
         Assert.Equal(5, Items("仓库管理").Count)
         Forms("综合工作").Open()
         s = Items("综合工作")

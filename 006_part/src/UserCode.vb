@@ -11,7 +11,7 @@ Public Module UserCode
     ''' Fills the 房间管理 ListView with one icon per room. Returns 1 and does nothing while that form
     ''' is closed.
     ''' </summary>
-    Public Function AyRDn9S7lLWLDsGxH(ByVal Args() As Object)
+    Public Function 包厢或座位汇总(ByVal Args() As Object)
         If OO_00oOO.Forms("房间管理").Opened = False Then
             Return 1
         End If
@@ -93,7 +93,7 @@ Public Module UserCode
     ''' Builds one label and one bound control per visible column of the table named Args(1) on the
     ''' form Args(0). Returns 1 if there is no such table.
     ''' </summary>
-    Public Function AZbQzZwwwViPi7ok5(ByVal Args() As Object)
+    Public Function 编辑窗口生成(ByVal Args() As Object)
         Dim Form As WinForm.Form = Args(0)
         Dim SourceName As String = Args(1)
         Output.Show(SourceName)
@@ -217,7 +217,7 @@ Public Module UserCode
 
     End Function
 
-    Public Function AZbwQZxjSJsagjnuI(ByVal Args() As Object)
+    Public Function 菜单点击(ByVal Args() As Object)
         ' The sender is the clicked ribbon button, named after the form it opens.
         OO_00oOO.Forms(Args(0).Name).Open(Integer.MaxValue, Integer.MaxValue)
     End Function
@@ -227,7 +227,7 @@ Public Module UserCode
     ''' 单位, and sales count as negative quantities. Rows of 销售记录 are never saved here; rows of other
     ''' tables are.
     ''' </summary>
-    Public Function A6jdyOuBve8zX1i5s(ByVal Args() As Object)
+    Public Function 库存更新(ByVal Args() As Object)
         Dim Row As Row = Args(0)
 
         Dim CompareField() As String = {"大类", "小类", "单位"}
@@ -370,7 +370,7 @@ Public Module UserCode
     ''' Builds a year/month tree of 财务记录 showing income, expense and balance for each node. The
     ''' cross table creates one 金额 column per 收支 value.
     ''' </summary>
-    Public Function AY2P9ovSzDw1OvG6v(ByVal Args() As Object)
+    Public Function 财务记录汇总(ByVal Args() As Object)
         Dim b As New CrossTableBuilder("统计表2", OO_00oOO.DataTables("财务记录"))
         b.HGroups.AddDef("时间", DateGroupEnum.Year, "年")
         b.HGroups.AddDef("时间", "月")
@@ -451,7 +451,7 @@ Public Module UserCode
     ''' Rebuilds the ribbon from 顶部设置, one toggle button per row. Tabs and groups are created the
     ''' first time their name appears, so row order sets their order.
     ''' </summary>
-    Public Function AgQH9mOiN9kPNBra0(ByVal Args() As Object)
+    Public Function 顶部菜单生成(ByVal Args() As Object)
 
         OO_00oOO.RibbonTabs.Clear()
         Dim GDict As New Dictionary(Of String, RibbonMenu.Group)
@@ -506,7 +506,7 @@ Public Module UserCode
     ''' Runs a toolbar item, where Args(0) is the form and Args(1) the item name. Returns 1 when
     ''' nothing is selected.
     ''' </summary>
-    Public Function A8HWavTF20kkvlIeN(ByVal Args() As Object)
+    Public Function 工具栏点击(ByVal Args() As Object)
         Dim frm As WinForm.Form = Args(0)
         Dim ConName As String = frm.Name
         Dim ItemName As String = Args(1)
@@ -903,7 +903,7 @@ Public Module UserCode
     ''' Builds toolbar 工具栏1 from the 窗口按键设置 rows for this form's name; the toolbar actions look it
     ''' up by that name. Returns 1 and keeps the existing strips when there are no rows.
     ''' </summary>
-    Public Function ARqcfPHd7oHTQx4Fl(ByVal Args() As Object)
+    Public Function 工具栏生成(ByVal Args() As Object)
         Dim frm As WinForm.Form = Args(0)
         Output.Show(frm.Name)
         OO_00oOO.DataTables("窗口按键设置").LoadFilter = "窗口名='" & frm.Name & "'"
@@ -968,7 +968,7 @@ Public Module UserCode
     ''' "名称-0-80|数量-1-60|", under the fixed user 系统. Column names must not contain "-" or "|", since
     ''' those delimit the string.
     ''' </summary>
-    Public Function Ab916aVhPA2NyQqBJ(ByVal Args() As Object)
+    Public Function 保存列设置(ByVal Args() As Object)
 
         Dim con As String = "系统"  '你的 变量 经理 自己设置一下
         Dim t As Table = OO_00oOO.CurrentTable
@@ -990,7 +990,7 @@ Public Module UserCode
     End Function
 
 
-    Public Function A1Rn6K8VXTFMHO9ox(ByVal Args() As Object)
+    Public Function 加载表设置(ByVal Args() As Object)
         ' Looked up by table name alone, whatever the user.
         Dim drc As DataRow = OO_00oOO.DataTables("表设置").Find("表名='" & OO_00oOO.CurrentTable.Name & "'")
         If drc IsNot Nothing Then
@@ -1018,7 +1018,7 @@ Public Module UserCode
     ''' <summary>
     ''' Recomputes a customer's balance for the phone number in Args(0). An empty sum counts as 0.
     ''' </summary>
-    Public Function A1ITOP3bS0W7kCYGU(ByVal Args() As Object)
+    Public Function 客户金额更新(ByVal Args() As Object)
         Dim ssw As String = Replace(Args(0), "'", "''")
         Dim s As Object = OO_00oOO.DataTables("充值记录").SQLCompute("sum(金额)", "手机号码='" & ssw & "'")
         If s = Nothing Then
@@ -1067,7 +1067,7 @@ Public Module UserCode
     ''' Gives 折扣提成管理 one float column 客户折扣_&lt;级别&gt; for each row in 客户级别管理, and drops such columns
     ''' whose level no longer exists.
     ''' </summary>
-    Public Function AkKhJ2AXENvL1fxvt(ByVal Args() As Object)
+    Public Function xgjg(ByVal Args() As Object)
 
         Dim a As New Dictionary(Of String, String)     '存储已有的
 
@@ -1124,7 +1124,7 @@ Public Module UserCode
     ''' same name, saving each row. Column names must match, and running it twice adds the rows
     ''' twice.
     ''' </summary>
-    Public Function AqTH08hY0TnRBvyXw(ByVal Args() As Object)
+    Public Function 导入(ByVal Args() As Object)
         Dim c As New Foxtable.SQLCommand
         c.ConnectionName = "db2"
         Dim tbly As String = Args(0)

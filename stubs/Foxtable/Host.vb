@@ -187,7 +187,7 @@ Namespace Foxtable
 
     Public Class FunctionCollection
         Public Function Execute(name As String, ParamArray args() As Object) As Object
-            Dim f = Host.Xml.<Functions>.<Function>.First(Function(x) x.@Name = name OrElse x.@Method = name)
+            Dim f = Host.Xml.<Functions>.<Function>.First(Function(x) x.@Method = name)
             Return Host.Invoke(Host.Code("Functions")(0).GetMethod(f.@Method), {args})
         End Function
     End Class
