@@ -20,9 +20,9 @@ Public Module UserCode
             ' into empty text.
             filter = "级别=" & "'" & Replace(r("级别") & "", "'", "''") & "'"
         End If
-        OO_00oOO.DataTables("赠送管理").LoadFilter = filter
-        OO_00oOO.DataTables("赠送管理").Load(True, Nothing)
-        Dim f As Foxtable.WinForm.Form = OO_00oOO.Forms("客户级别赠送管理")
+        DataTables("赠送管理").LoadFilter = filter
+        DataTables("赠送管理").Load(True, Nothing)
+        Dim f As Foxtable.WinForm.Form = Forms("客户级别赠送管理")
         If Not f.Opened Then
             Return
         End If

@@ -21,16 +21,16 @@ Public Module UserCode
     ' 可编辑的列点击时发生
     Public Sub Click(e As RowColEventArgs)
         If e.Col.Name = "类别" Then
-            e.Col.ComboList = OO_00oOO.DataTables("包厢或座位管理").SQLGetComboListString("类别", "", "")
+            e.Col.ComboList = DataTables("包厢或座位管理").SQLGetComboListString("类别", "", "")
         End If
         If e.Col.Name = "级别" Then
-            e.Col.ComboList = OO_00oOO.DataTables("客户管理").SQLGetComboListString("级别", "", "")
+            e.Col.ComboList = DataTables("客户管理").SQLGetComboListString("级别", "", "")
         End If
 
         If e.Col.Name = "产品编号" Then
             ' Only products with a non-empty unit are offered, so each entry carries all four
             ' fields.
-            Dim v As List(Of String()) = OO_00oOO.DataTables("折扣提成管理").GetValues("编码|大类|小类|单位", "单位>''", "")
+            Dim v As List(Of String()) = DataTables("折扣提成管理").GetValues("编码|大类|小类|单位", "单位>''", "")
             Dim l As New List(Of String)
             For Each item As String() In v
                 l.Add(String.Join("-", item))

@@ -12,25 +12,25 @@ Public Module UserCode
     ''' is closed.
     ''' </summary>
     Public Function 包厢或座位汇总(ByVal Args() As Object)
-        If OO_00oOO.Forms("房间管理").Opened = False Then
+        If Forms("房间管理").Opened = False Then
             Return 1
         End If
 
         Dim Float As String
         ' Only today's 预留 reservations are loaded, from today 00:00 inclusive to tomorrow 00:00
         ' exclusive. SourceType 1 delimits dates with #, SourceType 2 with quotes.
-        If OO_00oOO.DataTables("预约管理").SourceType = 1 Then
+        If DataTables("预约管理").SourceType = 1 Then
             Float = "预约时间>=#" & DateTime.Now.Date() & "# and 预约时间<#" & DateTime.Now.AddDays(1).Date & "# and 预约状态='预留'"
-        ElseIf OO_00oOO.DataTables("预约管理").SourceType = 2 Then
+        ElseIf DataTables("预约管理").SourceType = 2 Then
             Float = "预约时间>='" & DateTime.Now.Date() & "' and 预约时间<'" & DateTime.Now.AddDays(1).Date & "' and 预约状态='预留'"
         End If
-        OO_00oOO.DataTables("预约管理").LoadFilter = Float
-        OO_00oOO.DataTables("预约管理").Load()
+        DataTables("预约管理").LoadFilter = Float
+        DataTables("预约管理").Load()
 
-        For Each d2 In OO_00oOO.DataTables("预约管理").DataRows  '首先更新房号里面的预约....
+        For Each d2 In DataTables("预约管理").DataRows  '首先更新房号里面的预约....
             ' Rooms are matched to reservations by 序号. A matched room takes the reservation's
             ' state, customer and phone, and is saved at once.
-            Dim drbq As DataRow = OO_00oOO.DataTables("房间管理").Find("序号='" & d2("序号") & "'", "", 0)
+            Dim drbq As DataRow = DataTables("房间管理").Find("序号='" & d2("序号") & "'", "", 0)
             If drbq IsNot Nothing Then
                 drbq("状态") = "预留"
                 drbq("客户名称") = d2("客户名称")
@@ -41,7 +41,7 @@ Public Module UserCode
 
         Output.Show(1)
 
-        Dim pp As WinForm.ListView = OO_00oOO.Forms("房间管理").Controls("ListView1")
+        Dim pp As WinForm.ListView = Forms("房间管理").Controls("ListView1")
         pp.Groups.Clear()   '清空所有行
         pp.Rows.Clear()
         pp.Images.Clear()
@@ -55,11 +55,11 @@ Public Module UserCode
         pp.Images.AddLargeImage("进行", "jx.gif")
         pp.Images.AddLargeImage("预留", "yy.gif")
 
-        OO_00oOO.Tables("房间管理").Sort = "序号"  '排序
+        Tables("房间管理").Sort = "序号"  '排序
 
         Output.Show(3)
 
-        For Each hang In OO_00oOO.Tables("房间管理").Rows
+        For Each hang In Tables("房间管理").Rows
             ' An empty state is saved as 空闲 so every room gets an image key.
             If hang.IsNull("状态") Then   '检测状态为空,清空默认空闲
                 hang("状态") = "空闲"
@@ -73,7 +73,7 @@ Public Module UserCode
             If hang("状态") = "预留" OrElse hang("状态") = "进行" Then
                 ' The customer level is found by phone number. Without a matching customer, the
                 ' level is left out of the text.
-                Dim khdr As DataRow = OO_00oOO.DataTables("客户管理").Find("手机号码='" & hang("手机号码") & "'")
+                Dim khdr As DataRow = DataTables("客户管理").Find("手机号码='" & hang("手机号码") & "'")
                 If khdr IsNot Nothing Then
                     nhg.Text = hang("序号") & "-" & khdr("级别") & "-" & hang("客户名称") & vbCrLf & hang("手机号码")
                 Else
@@ -97,10 +97,10 @@ Public Module UserCode
         Dim Form As WinForm.Form = Args(0)
         Dim SourceName As String = Args(1)
         Output.Show(SourceName)
-        If OO_00oOO.Tables.Contains(SourceName) = False Then
+        If Tables.Contains(SourceName) = False Then
             Return 1
         End If
-        Dim SourceTable As Table = OO_00oOO.Tables(SourceName)
+        Dim SourceTable As Table = Tables(SourceName)
         Form.ClearControl()
         Dim f As New Font("宋体", 9)
 
@@ -219,7 +219,7 @@ Public Module UserCode
 
     Public Function 菜单点击(ByVal Args() As Object)
         ' The sender is the clicked ribbon button, named after the form it opens.
-        OO_00oOO.Forms(Args(0).Name).Open(Integer.MaxValue, Integer.MaxValue)
+        Forms(Args(0).Name).Open(Integer.MaxValue, Integer.MaxValue)
     End Function
 
     ''' <summary>
@@ -282,11 +282,11 @@ Public Module UserCode
         End If
 
         ' 开始处理新路径
-        Dim dr1 As DataRow = OO_00oOO.DataTables("仓库管理").SQLFind(newstr)
+        Dim dr1 As DataRow = DataTables("仓库管理").SQLFind(newstr)
         ' The stock item is looked up in the database with SQLFind. If it is missing, it is
         ' created with the row's key fields.
         If dr1 Is Nothing Then
-            dr1 = OO_00oOO.DataTables("仓库管理").AddNew
+            dr1 = DataTables("仓库管理").AddNew
             For i = 0 To CompareField.Length - 1
                 dr1(CompareField(i)) = Row(CompareField(i))
             Next
@@ -305,11 +305,11 @@ Public Module UserCode
 
         ' After saving, the loaded copy is refreshed with Load, or appended with AppendLoad if it
         ' isn't loaded yet, so the grid shows the database value.
-        dr1 = OO_00oOO.DataTables("仓库管理").Find(newstr)
+        dr1 = DataTables("仓库管理").Find(newstr)
         If dr1 IsNot Nothing Then
             dr1.Load()
         Else
-            OO_00oOO.DataTables("仓库管理").AppendLoad(newstr)
+            DataTables("仓库管理").AppendLoad(newstr)
         End If
 
 
@@ -326,10 +326,10 @@ Public Module UserCode
 
         If newstr <> oldstr Then
             '开始 处理过的旧路径
-            Dim dr As DataRow = OO_00oOO.DataTables("仓库管理").SQLFind(oldstr)
+            Dim dr As DataRow = DataTables("仓库管理").SQLFind(oldstr)
 
             If dr Is Nothing Then
-                dr = OO_00oOO.DataTables("仓库管理").AddNew
+                dr = DataTables("仓库管理").AddNew
                 For i = 0 To CompareField.Length - 1
                     dr(CompareField(i)) = IIf(Row.DataRow.OriginalIsNull(CompareField(i)), Row(CompareField(i)), Row.DataRow.OriginalValue(CompareField(i)))
                 Next
@@ -341,11 +341,11 @@ Public Module UserCode
 
             dr.Save()
 
-            dr = OO_00oOO.DataTables("仓库管理").Find(oldstr)
+            dr = DataTables("仓库管理").Find(oldstr)
             If dr IsNot Nothing Then
                 dr.Load()
             Else
-                OO_00oOO.DataTables("仓库管理").AppendLoad(oldstr)
+                DataTables("仓库管理").AppendLoad(oldstr)
             End If
 
             If Row.Table.Name <> "销售记录" Then
@@ -371,7 +371,7 @@ Public Module UserCode
     ''' cross table creates one 金额 column per 收支 value.
     ''' </summary>
     Public Function 财务记录汇总(ByVal Args() As Object)
-        Dim b As New CrossTableBuilder("统计表2", OO_00oOO.DataTables("财务记录"))
+        Dim b As New CrossTableBuilder("统计表2", DataTables("财务记录"))
         b.HGroups.AddDef("时间", DateGroupEnum.Year, "年")
         b.HGroups.AddDef("时间", "月")
         b.VGroups.AddDef("收支")
@@ -384,7 +384,7 @@ Public Module UserCode
         che = 0
 
 
-        Dim TN As WinForm.TreeView = OO_00oOO.Forms("财务记录").Controls("TreeView1") '这里改为树的名称 
+        Dim TN As WinForm.TreeView = Forms("财务记录").Controls("TreeView1") '这里改为树的名称 
         TN.BuildTree(tb, "年|月", "", "")
         Dim y, m As Integer
         Dim mem As String
@@ -453,26 +453,26 @@ Public Module UserCode
     ''' </summary>
     Public Function 顶部菜单生成(ByVal Args() As Object)
 
-        OO_00oOO.RibbonTabs.Clear()
+        RibbonTabs.Clear()
         Dim GDict As New Dictionary(Of String, RibbonMenu.Group)
-        For Each r As Row In OO_00oOO.Tables("顶部设置").Rows
+        For Each r As Row In Tables("顶部设置").Rows
 
             Dim tbItem As RibbonMenu.Tab '这里格子类型不同,变量需另起名,不相互干扰
             Dim gpItem As RibbonMenu.Group
-            If OO_00oOO.RibbonTabs.Contains(r("功能区")) = False Then
+            If RibbonTabs.Contains(r("功能区")) = False Then
                 Dim a1 As New RibbonMenu.Tab(r("功能区"))
                 a1.Text = r("功能区")   '这里放的是文字
-                OO_00oOO.RibbonTabs.Add(a1)
+                RibbonTabs.Add(a1)
             End If
 
-            tbItem = OO_00oOO.RibbonTabs(r("功能区")) '用控件的名称,不是绑定的源数据
+            tbItem = RibbonTabs(r("功能区")) '用控件的名称,不是绑定的源数据
             If tbItem.Groups.Contains(r("功能组")) = False Then
                 Dim b1 As New RibbonMenu.Group(r("功能组"))
                 b1.Text = "   " & r("功能组") & "   "
                 tbItem.Groups.Add(b1)
             End If
 
-            gpItem = OO_00oOO.RibbonTabs(r("功能区"))(r("功能组"))
+            gpItem = RibbonTabs(r("功能区"))(r("功能组"))
             If GDict.ContainsKey(tbItem.Name & "|" & gpItem.Name) = False Then
                 GDict.Add(tbItem.Name & "|" & gpItem.Name, gpItem)
             End If
@@ -480,7 +480,7 @@ Public Module UserCode
             Dim c2 As New RibbonMenu.ToggleButton(r("按键名"))
             c2.Text = r("标题")
             ' The icon file is the button name plus ".ico".
-            c2.LargeImage = OO_00oOO.GetImage(r("按键名") & ".ico")
+            c2.LargeImage = GetImage(r("按键名") & ".ico")
             c2.TextImageRelation = TextImageRelationEnum.ImageAboveText  ' "图标在上"
             c2.ToolTip = r("提示")
             gpItem.Items.Add(c2)
@@ -517,16 +517,16 @@ Public Module UserCode
                 Select Case ItemName
                     Case "新增"
 
-                        OO_00oOO.Forms("退货操作").Controls("Table2").Visible = False
-                        OO_00oOO.Forms("新增退货操作窗口").Open(Integer.MaxValue, Integer.MaxValue)
+                        Forms("退货操作").Controls("Table2").Visible = False
+                        Forms("新增退货操作窗口").Open(Integer.MaxValue, Integer.MaxValue)
 
                         ' Returns are sales rows with a negative 数量.
-                        OO_00oOO.DataTables("销售记录").LoadFilter = "数量<0"
-                        OO_00oOO.DataTables("销售记录").Load()
-                        OO_00oOO.Forms("退货操作").Controls("Table2").Visible = True
+                        DataTables("销售记录").LoadFilter = "数量<0"
+                        DataTables("销售记录").Load()
+                        Forms("退货操作").Controls("Table2").Visible = True
 
                     Case "删除"
-                        Dim Table As Table = OO_00oOO.Forms("退货操作").Controls("Table2").Table
+                        Dim Table As Table = Forms("退货操作").Controls("Table2").Table
                         If Table.Current Is Nothing Then
                             Return 1
                         End If
@@ -538,12 +538,12 @@ Public Module UserCode
                                 Dim rw As Row = Table.Rows(i)
                                 ' 键 holds the _identify of the original sale. The return's 数量 is
                                 ' negative, so adding it lowers 已退: 3 with a return of -2 gives 1.
-                                Dim dr1 As DataRow = OO_00oOO.DataTables("销售记录").SQLFind("[_identify]=" & rw("键"))
+                                Dim dr1 As DataRow = DataTables("销售记录").SQLFind("[_identify]=" & rw("键"))
                                 If dr1 IsNot Nothing Then
                                     dr1("已退") = dr1("已退") + rw("数量")
                                     dr1.Save()
 
-                                    dr1 = OO_00oOO.DataTables("销售记录").Find("[_identify]=" & rw("键"))
+                                    dr1 = DataTables("销售记录").Find("[_identify]=" & rw("键"))
                                     If dr1 IsNot Nothing Then
                                         dr1.Load()
                                     End If
@@ -564,7 +564,7 @@ Public Module UserCode
             Case "仓库管理"
                 Select Case ItemName
                     Case "删除"
-                        Dim z As Table = OO_00oOO.Tables("仓库管理")
+                        Dim z As Table = Tables("仓库管理")
                         If z.Current Is Nothing Then
                             Return 1
                         End If
@@ -575,10 +575,10 @@ Public Module UserCode
                             Next
                         End If
                         ' This save runs whether or not the deletion was confirmed.
-                        OO_00oOO.DataTables("仓库管理").Save()
+                        DataTables("仓库管理").Save()
 
                     Case "保存数据"
-                        OO_00oOO.DataTables("仓库管理").Save()
+                        DataTables("仓库管理").Save()
 
 
                 End Select
@@ -586,10 +586,10 @@ Public Module UserCode
             Case "进货管理"
                 Select Case ItemName
                     Case "新增行"
-                        OO_00oOO.DataTables("进货管理").AddNew()
+                        DataTables("进货管理").AddNew()
                     Case "保存数据"
                         Dim rlist6 As New List(Of Row)
-                        For Each rw As Row In OO_00oOO.Tables("进货管理").Rows
+                        For Each rw As Row In Tables("进货管理").Rows
                             If rw.DataRow.RowState <> DataRowState.Unchanged Then
                                 ' Every changed row needs the stock key fields and 数量. The first
                                 ' empty one stops the whole save.
@@ -606,20 +606,20 @@ Public Module UserCode
                             End If
                         Next
 
-                        OO_00oOO.DataTables("进货管理").Save()
+                        DataTables("进货管理").Save()
 
                     Case "新增"
                         Syscmd.Row.AddNew()
-                        OO_00oOO.Forms("进货编辑").Open(Integer.MaxValue, Integer.MaxValue)
+                        Forms("进货编辑").Open(Integer.MaxValue, Integer.MaxValue)
 
                     Case "删除"
-                        If OO_00oOO.Tables("进货管理").Current Is Nothing Then
+                        If Tables("进货管理").Current Is Nothing Then
                             Return 1
                         End If
                         Dim r1 As DialogResult = MessageBox.Show("确定删除行?", "删除提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         If r1 = DialogResult.Yes Then
-                            For st As Integer = OO_00oOO.Tables("进货管理").BottomPosition To OO_00oOO.Tables("进货管理").TopPosition Step -1
-                                Dim rw As Row = OO_00oOO.Tables("进货管理").Rows(st)
+                            For st As Integer = Tables("进货管理").BottomPosition To Tables("进货管理").TopPosition Step -1
+                                Dim rw As Row = Tables("进货管理").Rows(st)
                                 Output.Show("进货管理删除:" & rw.DataRow.RowState)
                                 ' Rows never saved are simply deleted. Saved rows are first saved
                                 ' with 数量 0.
@@ -644,9 +644,9 @@ Public Module UserCode
             Case "员工管理"
                 Select Case ItemName
                     Case "新增"
-                        OO_00oOO.DataTables("员工管理").AddNew()
+                        DataTables("员工管理").AddNew()
                     Case "删除"
-                        Dim s As Table = OO_00oOO.Tables("员工管理")
+                        Dim s As Table = Tables("员工管理")
                         If s.Current Is Nothing Then
                             Return 1
                         End If
@@ -659,16 +659,16 @@ Public Module UserCode
                         End If
 
                     Case "保存数据"
-                        OO_00oOO.DataTables("员工管理").Save()
+                        DataTables("员工管理").Save()
                 End Select
 
 
             Case "客户管理"
                 Select Case ItemName
                     Case "新增"
-                        OO_00oOO.DataTables("客户管理").AddNew()
+                        DataTables("客户管理").AddNew()
                     Case "删除"
-                        Dim s As Table = OO_00oOO.Tables("客户管理")
+                        Dim s As Table = Tables("客户管理")
                         If s.Current Is Nothing Then
                             Return 1
                         End If
@@ -680,14 +680,14 @@ Public Module UserCode
                         End If
 
                     Case "保存数据"
-                        OO_00oOO.DataTables("客户管理").Save()
+                        DataTables("客户管理").Save()
                 End Select
 
 
             Case "客户级别赠送管理"
                 Select Case ItemName
                     Case "删除"
-                        Dim s As Table = OO_00oOO.Tables("客户级别赠送管理_table2")
+                        Dim s As Table = Tables("客户级别赠送管理_table2")
                         If s.Current Is Nothing Then
                             Return 1
                         End If
@@ -697,21 +697,21 @@ Public Module UserCode
                                 s.Rows(st).Delete()
                             Next
                         End If
-                        OO_00oOO.DataTables("赠送管理").Save()
+                        DataTables("赠送管理").Save()
 
                     Case "保存数据"
-                        OO_00oOO.DataTables("客户级别管理").Save()
-                        OO_00oOO.DataTables("赠送管理").Save()
+                        DataTables("客户级别管理").Save()
+                        DataTables("赠送管理").Save()
                 End Select
 
             Case "客户级别管理"
                 Select Case ItemName
                     Case "新增"
-                        OO_00oOO.Tables("客户级别管理").AddNew()
+                        Tables("客户级别管理").AddNew()
                     Case "删除"
                         Dim r1 As DialogResult = MessageBox.Show("确定删除行?", "删除提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         If r1 = DialogResult.Yes Then
-                            Dim s As Table = OO_00oOO.Tables("客户级别管理")
+                            Dim s As Table = Tables("客户级别管理")
                             If s.Current Is Nothing Then
                                 Return 1
                             End If
@@ -723,29 +723,29 @@ Public Module UserCode
 
 
                     Case "保存数据"
-                        OO_00oOO.DataTables("客户级别管理").Save()
-                        OO_00oOO.DataTables("赠送管理").Save()
-                        OO_00oOO.Functions.Execute("xgjg")
-                        OO_00oOO.DataTables.Unload("折扣提成管理") 'Unload
-                        OO_00oOO.DataTables.Load("折扣提成管理")
+                        DataTables("客户级别管理").Save()
+                        DataTables("赠送管理").Save()
+                        Functions.Execute("xgjg")
+                        DataTables.Unload("折扣提成管理") 'Unload
+                        DataTables.Load("折扣提成管理")
 
                 End Select
 
             Case "财务记录"
                 Select Case ItemName
                     Case "新增"
-                        OO_00oOO.Tables("财务记录").AddNew()
+                        Tables("财务记录").AddNew()
                     Case "删除"
                         Syscmd.Row.Delete()
                     Case "保存数据"
-                        OO_00oOO.DataTables("财务记录").Save()
+                        DataTables("财务记录").Save()
                 End Select
 
             Case "充值记录"
                 Select Case ItemName
                     Case "新增"
-                        OO_00oOO.Tables("充值记录").AddNew()
-                        OO_00oOO.Forms("充值编辑").Open(Integer.MaxValue, Integer.MaxValue)
+                        Tables("充值记录").AddNew()
+                        Forms("充值编辑").Open(Integer.MaxValue, Integer.MaxValue)
                     Case "删除"
                         ' Top-ups are never deleted; a correction is entered as an offsetting
                         ' record.
@@ -753,7 +753,7 @@ Public Module UserCode
                 End Select
 
             Case "零售物品"
-                Dim tbl As Table = OO_00oOO.Forms("零售物品").Controls("Table1").Table
+                Dim tbl As Table = Forms("零售物品").Controls("Table1").Table
                 Select Case ItemName
                     Case "删除"
                         If tbl.Current Is Nothing Then
@@ -768,7 +768,7 @@ Public Module UserCode
                                 ssw = Replace(tbl.Rows(i)("记录码"), "'", "''")
                                 ' Counted in the database: an item that shares its 记录码 with any
                                 ' sale is kept, and the message says so.
-                                num = OO_00oOO.DataTables("销售记录").SQLCompute("count(0)", "记录码='" & ssw & "'")
+                                num = DataTables("销售记录").SQLCompute("count(0)", "记录码='" & ssw & "'")
                                 If num > 0 Then
                                     xx = "有明细的销售单,禁止删除,请检查!"
                                 Else
@@ -779,15 +779,15 @@ Public Module UserCode
                         End If
                         MessageBox.Show(xx)
                     Case "新增"
-                        OO_00oOO.Tables("零售物品").AddNew()
-                        OO_00oOO.Forms("零售添加物品窗口").Open(Integer.MaxValue, Integer.MaxValue)
+                        Tables("零售物品").AddNew()
+                        Forms("零售添加物品窗口").Open(Integer.MaxValue, Integer.MaxValue)
 
                 End Select
 
             Case "房间管理-销售记录"
                 Select Case ItemName
                     Case "停止计时"
-                        Dim tbl As Table = OO_00oOO.Forms("房间管理-销售记录").Controls("Table1").Table
+                        Dim tbl As Table = Forms("房间管理-销售记录").Controls("Table1").Table
                         If tbl.Rows.Count = 0 Then
                             Return 1
                         End If
@@ -797,19 +797,19 @@ Public Module UserCode
                         If tbl.Rows(0)("单位") = "计时中" Then
                             tbl.Rows(0)("单位") = "停止计时"
                             frm.Strips("工具栏1").Items("停止计时").Text = "继续计时"
-                            frm.Strips("工具栏1").Items("停止计时").Image = OO_00oOO.GetImage("继续计时.ico")
+                            frm.Strips("工具栏1").Items("停止计时").Image = GetImage("继续计时.ico")
 
                         ElseIf tbl.Rows(0)("单位") = "停止计时" Then
                             tbl.Rows(0)("单位") = "计时中"
                             frm.Strips("工具栏1").Items("停止计时").Text = "停止计时"
-                            frm.Strips("工具栏1").Items("停止计时").Image = OO_00oOO.GetImage("停止计时.ico")
+                            frm.Strips("工具栏1").Items("停止计时").Image = GetImage("停止计时.ico")
 
                         End If
                     Case "删除物品"
-                        If OO_00oOO.Forms("房间管理-销售记录").Opened = False Then
+                        If Forms("房间管理-销售记录").Opened = False Then
                             Return 1
                         End If
-                        Dim htable As Table = OO_00oOO.Forms("房间管理-销售记录").Controls("Table1").Table
+                        Dim htable As Table = Forms("房间管理-销售记录").Controls("Table1").Table
                         If htable.Current Is Nothing Then
                             Return 1
                         End If
@@ -828,14 +828,14 @@ Public Module UserCode
 
                         End If
                     Case "增加物品"
-                        Dim rw As Row = OO_00oOO.Tables("销售记录").Current
+                        Dim rw As Row = Tables("销售记录").Current
                         If rw Is Nothing Then
                             MessageBox.Show("请先选择已开启的房间!")
                             Return 1
                         End If
-                        OO_00oOO.Forms("增加物品").Open(Integer.MaxValue, Integer.MaxValue)
+                        Forms("增加物品").Open(Integer.MaxValue, Integer.MaxValue)
                     Case "包厢结账"
-                        Dim htable As Table = OO_00oOO.Forms("房间管理-销售记录").Controls("Table1").Table
+                        Dim htable As Table = Forms("房间管理-销售记录").Controls("Table1").Table
                         If htable.Rows.Count > 0 Then
                             Dim rw As Row = htable.Rows(0)
                             ' Checkout is refused while the timed charge is still running.
@@ -844,7 +844,7 @@ Public Module UserCode
                                 Return 1
                             End If
                         End If
-                        OO_00oOO.Forms("包厢结账").Open(Integer.MaxValue, Integer.MaxValue)
+                        Forms("包厢结账").Open(Integer.MaxValue, Integer.MaxValue)
 
 
 
@@ -867,13 +867,13 @@ Public Module UserCode
                             Return 1
                         End If
 
-                        OO_00oOO.Tables("房间管理").Position = OO_00oOO.Tables("房间管理").FindRow(dr)
-                        OO_00oOO.Forms("开启位置").Open(Integer.MaxValue, Integer.MaxValue)
+                        Tables("房间管理").Position = Tables("房间管理").FindRow(dr)
+                        Forms("开启位置").Open(Integer.MaxValue, Integer.MaxValue)
 
 
                     Case "新增包厢"
-                        OO_00oOO.Tables("房间管理").AddNew()
-                        OO_00oOO.Forms("房间编辑窗口").Open(Integer.MaxValue, Integer.MaxValue)
+                        Tables("房间管理").AddNew()
+                        Forms("房间编辑窗口").Open(Integer.MaxValue, Integer.MaxValue)
 
                     Case "删除包厢"
                         Dim ctrl As WinForm.ListView = frm.Controls("ListView1")
@@ -888,7 +888,7 @@ Public Module UserCode
                             dr4.Delete()
                             dr4.Save()
 
-                            OO_00oOO.Functions.Execute("包厢或座位汇总")
+                            Functions.Execute("包厢或座位汇总")
                         End If
 
                 End Select
@@ -906,9 +906,9 @@ Public Module UserCode
     Public Function 工具栏生成(ByVal Args() As Object)
         Dim frm As WinForm.Form = Args(0)
         Output.Show(frm.Name)
-        OO_00oOO.DataTables("窗口按键设置").LoadFilter = "窗口名='" & frm.Name & "'"
-        OO_00oOO.DataTables("窗口按键设置").Load()
-        If OO_00oOO.DataTables("窗口按键设置").DataRows.Count = 0 Then
+        DataTables("窗口按键设置").LoadFilter = "窗口名='" & frm.Name & "'"
+        DataTables("窗口按键设置").Load()
+        If DataTables("窗口按键设置").DataRows.Count = 0 Then
             Return 1
         End If
 
@@ -916,12 +916,12 @@ Public Module UserCode
 
         Dim stp As WinForm.Strip = frm.Strips.Add("工具栏1", StripTypeEnum2.OutLookToolStrip, DockStyle.None)
         Dim rc As Integer = 0
-        For Each ro As Row In OO_00oOO.Tables("窗口按键设置").Rows
+        For Each ro As Row In Tables("窗口按键设置").Rows
             rc = rc + 1
             ' The icon is 图标 plus ".ico", or 按键名 plus ".ico" when 图标 is empty.
             stp.Items.Add(ro("按键名"), " " & ro("标题") & " ", IIf(ro.IsNull("图标"), ro("按键名") & ".ico", ro("图标") & ".ico"))
             ' A separator goes between buttons but not after the last one.
-            If rc < OO_00oOO.DataTables("窗口按键设置").DataRows.Count Then
+            If rc < DataTables("窗口按键设置").DataRows.Count Then
                 stp.Items.Add("", "", "", StripItemTypeEnum.Separator)
             End If
 
@@ -971,17 +971,17 @@ Public Module UserCode
     Public Function 保存列设置(ByVal Args() As Object)
 
         Dim con As String = "系统"  '你的 变量 经理 自己设置一下
-        Dim t As Table = OO_00oOO.CurrentTable
+        Dim t As Table = CurrentTable
         Dim s As String = ""
         For Each column As Col In t.Cols
             s = "" & s & column.Name & "-" & column.Index & "-" & CInt(column.PrintWidth) & "|"
         Next
-        Dim dr As DataRow = OO_00oOO.DataTables("表设置").Find("用户名='" & con & "' and 表名='" & t.Name & "'")
+        Dim dr As DataRow = DataTables("表设置").Find("用户名='" & con & "' and 表名='" & t.Name & "'")
         If dr IsNot Nothing Then
             dr("设置") = s
             dr.Save()
         Else
-            dr = OO_00oOO.DataTables("表设置").AddNew
+            dr = DataTables("表设置").AddNew
             dr("用户名") = con
             dr("表名") = t.Name
             dr("设置") = s
@@ -992,7 +992,7 @@ Public Module UserCode
 
     Public Function 加载表设置(ByVal Args() As Object)
         ' Looked up by table name alone, whatever the user.
-        Dim drc As DataRow = OO_00oOO.DataTables("表设置").Find("表名='" & OO_00oOO.CurrentTable.Name & "'")
+        Dim drc As DataRow = DataTables("表设置").Find("表名='" & CurrentTable.Name & "'")
         If drc IsNot Nothing Then
             Dim a() As String = drc("设置").split("|")
             If a Is Nothing Then
@@ -1003,12 +1003,12 @@ Public Module UserCode
                 b = a(i).Split("-")
                 ' The trailing "|" leaves an empty last piece, which is skipped here.
                 If b.Length < 3 Then Continue For
-                If OO_00oOO.CurrentTable.Cols.Contains(b(0)) = False Then Continue For
-                If b(1) >= OO_00oOO.CurrentTable.Cols.Count Then Continue For
+                If CurrentTable.Cols.Contains(b(0)) = False Then Continue For
+                If b(1) >= CurrentTable.Cols.Count Then Continue For
                 ' Entries are stored in ascending index order, so moving each in turn reproduces
                 ' the saved order.
-                OO_00oOO.CurrentTable.Cols(b(0)).Move(b(1))
-                OO_00oOO.CurrentTable.Cols(b(0)).PrintWidth = b(2)
+                CurrentTable.Cols(b(0)).Move(b(1))
+                CurrentTable.Cols(b(0)).PrintWidth = b(2)
             Next
 
         End If
@@ -1020,38 +1020,38 @@ Public Module UserCode
     ''' </summary>
     Public Function 客户金额更新(ByVal Args() As Object)
         Dim ssw As String = Replace(Args(0), "'", "''")
-        Dim s As Object = OO_00oOO.DataTables("充值记录").SQLCompute("sum(金额)", "手机号码='" & ssw & "'")
+        Dim s As Object = DataTables("充值记录").SQLCompute("sum(金额)", "手机号码='" & ssw & "'")
         If s = Nothing Then
             s = 0
         End If
 
         ' Only positive payments are taken off: top-ups of 1000 and payments of 300 leave 700.
-        Dim v2 As Object = OO_00oOO.DataTables("销售记录").SQLCompute("sum(实收金额)", "手机号码='" & ssw & "' and 实收金额>0")
+        Dim v2 As Object = DataTables("销售记录").SQLCompute("sum(实收金额)", "手机号码='" & ssw & "' and 实收金额>0")
         If v2 = Nothing Then
             v2 = 0
         End If
 
 
-        Dim dr As DataRow = OO_00oOO.DataTables("客户管理").Find("手机号码='" & ssw & "'")
+        Dim dr As DataRow = DataTables("客户管理").Find("手机号码='" & ssw & "'")
 
         ' A customer not yet loaded is appended from the database. If the customer isn't there
         ' either, nothing is saved.
         If dr Is Nothing Then
-            OO_00oOO.DataTables("客户管理").AppendLoad("手机号码='" & ssw & "'")
-            dr = OO_00oOO.DataTables("客户管理").Find("手机号码='" & ssw & "'")
+            DataTables("客户管理").AppendLoad("手机号码='" & ssw & "'")
+            dr = DataTables("客户管理").Find("手机号码='" & ssw & "'")
         End If
 
         If dr IsNot Nothing Then
             dr("剩余金额") = s - v2
 
 
-            Dim v4 As Object = OO_00oOO.DataTables("充值记录").SQLCompute("sum(金额)", "手机号码='" & ssw & "'")
+            Dim v4 As Object = DataTables("充值记录").SQLCompute("sum(金额)", "手机号码='" & ssw & "'")
             If v4 = Nothing Then
                 v4 = 0
             End If
 
             ' Unlike the balance, total spending includes negative payments.
-            Dim v8 As Object = OO_00oOO.DataTables("销售记录").SQLCompute("sum(实收金额)", "手机号码='" & ssw & "'")
+            Dim v8 As Object = DataTables("销售记录").SQLCompute("sum(实收金额)", "手机号码='" & ssw & "'")
             If v8 = Nothing Then
                 v8 = 0
             End If
@@ -1132,7 +1132,7 @@ Public Module UserCode
         Dim d As Foxtable.DataTable = c.ExecuteReader()
 
         For Each dr1 As DataRow In d.DataRows
-            Dim dr2 = OO_00oOO.DataTables(tbly).AddNew
+            Dim dr2 = DataTables(tbly).AddNew
             For Each dc1 As DataCol In d.DataCols
                 dr2(dc1.Name) = dr1(dc1.Name)
             Next

@@ -127,7 +127,7 @@ Namespace Foxtable
     End Class
 
     ''' <summary>The host's global names that the parts call.</summary>
-    Public Module OO_00oOO
+    Public Module Globals
         Public DataTables As DataTableCollection, Tables As Coll(Of Table), Forms As Coll(Of WinForm.Form)
         Public Vars As VarCollection, RibbonTabs As Coll(Of RibbonMenu.Tab), CurrentTable As Table
         Public ReadOnly Functions As New FunctionCollection
