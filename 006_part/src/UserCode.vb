@@ -16,15 +16,15 @@ Public Module UserCode
             Return 1
         End If
 
-        Dim Float As String
+        Dim filter As String
         ' Only today's 预留 reservations are loaded, from today 00:00 inclusive to tomorrow 00:00
         ' exclusive. SourceType 1 delimits dates with #, SourceType 2 with quotes.
         If DataTables("预约管理").SourceType = 1 Then
-            Float = "预约时间>=#" & DateTime.Now.Date() & "# and 预约时间<#" & DateTime.Now.AddDays(1).Date & "# and 预约状态='预留'"
+            filter = "预约时间>=#" & DateTime.Now.Date() & "# and 预约时间<#" & DateTime.Now.AddDays(1).Date & "# and 预约状态='预留'"
         ElseIf DataTables("预约管理").SourceType = 2 Then
-            Float = "预约时间>='" & DateTime.Now.Date() & "' and 预约时间<'" & DateTime.Now.AddDays(1).Date & "' and 预约状态='预留'"
+            filter = "预约时间>='" & DateTime.Now.Date() & "' and 预约时间<'" & DateTime.Now.AddDays(1).Date & "' and 预约状态='预留'"
         End If
-        DataTables("预约管理").LoadFilter = Float
+        DataTables("预约管理").LoadFilter = filter
         DataTables("预约管理").Load()
 
         For Each d2 In DataTables("预约管理").DataRows  '首先更新房号里面的预约....
