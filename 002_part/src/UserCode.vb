@@ -59,9 +59,6 @@ Public Module UserCode
         End If
 
 
-        Dim bh As String
-        bh = Format(Date.Now, "yyyyMMddHHmmssffff")
-        Dim keyfields As New List(Of String)
         Dim dr As Foxtable.DataRow
         Dim Lb, Xl, Dw As String
         Dim Sl As Integer

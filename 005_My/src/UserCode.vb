@@ -7,9 +7,6 @@ Public Module UserCode
     Public Sub DataColChanged(ByVal e As DataColEventArgs)
         Output.Show(CurrentTable.Name)  '在事件触发时，输出当前表名
 
-        Dim dt As String = CurrentTable.Name
-        Dim dr As DataRow = e.DataRow
-
         If e.DataCol.Name = "退货数量" Then
             Dim intVal As Integer = e.NewValue
             ' Returns are stored as a negative quantity, and assigning 数量 fires this event again,

@@ -108,7 +108,6 @@ Public Module UserCode
         '定义坐标    
         Dim BaseY As Integer = 10    '行坐标
         Dim BaseX As Integer = 10   '列坐标
-        Dim Count As Integer = 0   '控件个数
         Dim LabelWidth As Integer = 130  '标签宽度
         Dim ControlWidth As Integer = 180  '控件宽度
         Dim ControlHeight As Integer = 25  '控件高度
@@ -158,7 +157,6 @@ Public Module UserCode
             If colCount >= MaxRow Then
                 BaseX = BaseX + LabelWidth + ControlWidth
                 BaseY = 10   '行坐标
-                Count = 0   '控件个数
                 colCount = 0
             End If
 

@@ -117,10 +117,8 @@ Module UserCode
 
             Return
         Else
-            Dim D = CurrentTable.Name
-            Dim nRow = e.DataRow
             Dim DL As String, XL As String, DW As String
-            Dim Row, p_row As DataRow
+            Dim Row As DataRow
             Select Case e.DataCol.Name
                 Case "大类", "小类", "单位", "客户名称", "茶师"
                     DL = e.DataRow.Item("大类")
