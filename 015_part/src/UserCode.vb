@@ -6,7 +6,7 @@ Module UserCode
     Function SqlText(ByVal v As Object) As String
         ' Doubles single quotes so a value stays inside the quoted filter text; Nothing becomes
         ' "".
-        Return Replace(CStr(v & ""), "'", "''")
+        Return Replace(v & "", "'", "''")
     End Function
 
     Sub DrawCell(ByVal e As Foxtable.DrawCellEventArgs)
