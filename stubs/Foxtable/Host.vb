@@ -121,8 +121,8 @@ Namespace Foxtable
         End Sub
 
         Private Shared Sub RibbonClick(b As RibbonMenu.ToggleButton)
-            Dim r = Xml.<Ribbon>(0), h = r.<Button>.FirstOrDefault(Function(x) x.@Name = b.Name)
-            Invoke(Code("Ribbon")(0).GetMethod(If(h Is Nothing, r.@Default, h.@Handler)), {New RibbonButtonEventArgs With {.Sender = b}})
+            Dim t = Code("Ribbon")(0)
+            Invoke(If(t.GetMethod(b.Name), t.GetMethod(Xml.<Ribbon>.@Default)), {New RibbonButtonEventArgs With {.Sender = b}})
         End Sub
     End Class
 
@@ -187,8 +187,7 @@ Namespace Foxtable
 
     Public Class FunctionCollection
         Public Function Execute(name As String, ParamArray args() As Object) As Object
-            Dim f = Host.Xml.<Functions>.<Function>.First(Function(x) x.@Method = name)
-            Return Host.Invoke(Host.Code("Functions")(0).GetMethod(f.@Method), {args})
+            Return Host.Invoke(Host.Code("Functions")(0).GetMethod(name), {args})
         End Function
     End Class
 
